@@ -22,6 +22,40 @@ Module DataMod
     Private WithEvents timRefreshPorts As System.Timers.Timer
     Private WithEvents timRefreshMasterSettings As System.Timers.Timer
 
+    Friend Function StartService() As Boolean
+        'Nothing starts without a valid license
+        If Not CheckLicense() Then Return False
+        RunService()
+        Return True
+    End Function
+
+    Friend Sub RunService()
+        'Settings files lie beside the exe
+        strApplicationPath = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location) & Path.DirectorySeparatorChar
+        GetMasterSettings()
+
+        'Storage Containers, row 0 of each table is a placeholder
+        arrAllPorts = New ArrayList
+        RouteTable = New clsSearchGrid(0, 2)
+        MultiplexTable = New clsSearchGrid(0, 2)
+        RefreshPorts()
+        If File.Exists(strApplicationPath & "SAPRRouteTable.xml") Then GetRouteInfo()
+
+        timSaveRoutes = New System.Timers.Timer(2000)
+        timRefreshPorts = New System.Timers.Timer(1000)
+        timRefreshMasterSettings = New System.Timers.Timer(1000)
+
+        'Route "Server" Port
+        RouteControl = New clsTCPServer
+        RouteControl.PortInfo.PortSettings = MasterSettings.intRouterControlPort
+        AddHandler RouteControl.DataReceived, AddressOf RouteControlReceivedHandler
+        RouteControl.PortOpen = True
+
+        'Start Monitoring Changes
+        FSysWatch = New FileSystemWatcher(strApplicationPath)
+        FSysWatch.EnableRaisingEvents = True
+    End Sub
+
     Friend Function StopService() As Boolean
         Try
             'Stop Monitoring Changes
@@ -425,6 +459,7 @@ Module DataMod
             Case "saprportsettings.xml"
                 timRefreshPorts.Enabled = True
             Case "saprmastersettings.xml"
+                timRefreshMasterSettings.Enabled = True
         End Select
     End Sub
 
@@ -441,6 +476,57 @@ Module DataMod
     Private Sub timRefreshMasterSettings_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles timRefreshMasterSettings.Elapsed
         timRefreshMasterSettings.Enabled = False
         GetMasterSettings()
+    End Sub
+
+    Friend Sub AddGPIOBase(ByVal strIPAddress As String, ByVal boolIsGPO As Boolean, ByVal intGPPort As Integer)
+        Try
+            'One base connection per GPIO driver IP
+            Dim lngPortID As Long
+            lngPortID = IPToLong(strIPAddress)
+            Dim tcpBasePort As clsTCPClient
+            For Each tcpBasePort In collGPIOBasePorts
+                If tcpBasePort.PortInfo.PortID = lngPortID Then Exit Sub
+            Next
+            Dim BaseInfo As New clsPortInfo
+            BaseInfo.PortID = lngPortID
+            BaseInfo.PortSettings = strIPAddress & ",93"
+            BaseInfo.PortInitData = "LOGIN" & vbCrLf & "ADD GPI" & vbCrLf & "ADD GPO" & vbCrLf
+            tcpBasePort = New clsTCPClient
+            tcpBasePort.strEOM = vbCrLf
+            tcpBasePort.PortInfo = BaseInfo
+            AddHandler tcpBasePort.DataReceived, AddressOf GPIOMessageReceivedFromBase
+            AddHandler tcpBasePort.PortStateChanged, AddressOf GPIOBaseStateChangedHandler
+            collGPIOBasePorts.Add(tcpBasePort)
+            tcpBasePort.PortOpen = True
+        Catch ex As Exception
+            Throw New Exception("Add GPIO Base Error - " & Err.Description)
+        End Try
+    End Sub
+
+    Friend Sub ClearGPIOBase(ByVal strIPAddress As String, ByVal boolIsGPO As Boolean, ByVal intGPPort As Integer)
+        Try
+            'Keep the base while a GPIO port still uses that IP
+            Dim TempPort As IPort
+            For Each TempPort In arrAllPorts
+                If TempPort.PortInfo.PortType = clsPortInfo.enumPortType.enmAxiaDriverGPO AndAlso _
+                    Split(TempPort.PortInfo.PortSettings, ",")(0) = strIPAddress Then Exit Sub
+            Next
+            Dim lngPortID As Long
+            lngPortID = IPToLong(strIPAddress)
+            Dim intIndex As Integer
+            Dim tcpBasePort As clsTCPClient
+            For intIndex = collGPIOBasePorts.Count To 1 Step -1
+                tcpBasePort = collGPIOBasePorts(intIndex)
+                If tcpBasePort.PortInfo.PortID = lngPortID Then
+                    tcpBasePort.PortOpen = False
+                    RemoveHandler tcpBasePort.DataReceived, AddressOf GPIOMessageReceivedFromBase
+                    RemoveHandler tcpBasePort.PortStateChanged, AddressOf GPIOBaseStateChangedHandler
+                    collGPIOBasePorts.Remove(intIndex)
+                End If
+            Next
+        Catch ex As Exception
+            Throw New Exception("Clear GPIO Base Error - " & Err.Description)
+        End Try
     End Sub
 
     Friend Sub SendGPIOMessageToBase(ByVal strIPAddress As String, _

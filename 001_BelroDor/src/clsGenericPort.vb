@@ -7,14 +7,14 @@ Class clsGenericPort
 
     Private prvtPortInfo As New clsPortInfo
 
-    Friend Event DataReceived As DataMod.IPort.DataReceivedEventHandler
-    Friend Event PortStateChanged As DataMod.IPort.PortStateChangedEventHandler
+    Friend Event DataReceived As DataMod.IPort.DataReceivedEventHandler Implements DataMod.IPort.DataReceived
+    Friend Event PortStateChanged As DataMod.IPort.PortStateChangedEventHandler Implements DataMod.IPort.PortStateChanged
 
     Friend Overridable Sub SendData(ByVal strData As String, Optional ByVal lngSubID As Long = -1) Implements DataMod.IPort.SendData
         'do nothing here
     End Sub
 
-    Friend Overridable Property PortOpen() As Boolean
+    Friend Overridable Property PortOpen() As Boolean Implements DataMod.IPort.PortOpen
         Get
             'do nothing here
         End Get
@@ -23,13 +23,13 @@ Class clsGenericPort
         End Set
     End Property
 
-    Friend Overridable ReadOnly Property PortState() As String
+    Friend Overridable ReadOnly Property PortState() As String Implements DataMod.IPort.PortState
         Get
             Return "Generic Unknown State"
         End Get
     End Property
 
-    Friend Property PortInfo() As clsPortInfo
+    Friend Property PortInfo() As clsPortInfo Implements DataMod.IPort.PortInfo
         Get
             Return prvtPortInfo
         End Get

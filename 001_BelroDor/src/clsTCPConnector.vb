@@ -198,6 +198,15 @@ Public Class clsTCPConnector
         End Try
     End Sub
 
+    'Address and port of the connected client, as "0.0.0.0:0" when there is none
+    Friend Function GetRemoteAddress() As String
+        Try
+            Return WinsockClient.Client.RemoteEndPoint.ToString
+        Catch ex As Exception
+            Return "0.0.0.0:0"
+        End Try
+    End Function
+
     'Takes items put into above cray to be sent and puts them into queue
     Friend Sub SendData(ByVal strData As String)
         'try/catch needed to get aroudn COM port error
