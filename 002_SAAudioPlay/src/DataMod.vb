@@ -11,7 +11,12 @@ Module DataMod
         Delegate Sub DataReceivedEventHandler( _
             ByVal strData As String, ByVal lngPortID As Long, ByVal lngSubID As Long)
 
+        Property PortInfo As clsPortInfo
+        Property PortOpen As Boolean
+        ReadOnly Property PortState As String
         Sub SendData(ByVal strData As String, Optional ByVal lngSubID As Long = -1)
+        Event DataReceived As DataReceivedEventHandler
+        Event PortStateChanged As PortStateChangedEventHandler
 
     End Interface
 
@@ -113,8 +118,8 @@ Module DataMod
                             End If
                         Case "PLAYAUDIO"
                             If CheckAuthentication(lngSubID) Then
-                                If myStr.Length > 8 Then
-                                    PlayAudioFileResult = myStr.Substring(9)
+                                If myStr.Length > 9 Then
+                                    PlayAudioFileResult = myStr.Substring(10)
                                     If My.Computer.FileSystem.FileExists(PlayAudioFileResult) Then
                                         Try
                                             My.Computer.Audio.Play(PlayAudioFileResult)
@@ -150,6 +155,27 @@ Module DataMod
         Catch ex As Exception
         End Try
 
+    End Sub
+
+    Friend Sub RefreshPorts()
+        'The login is read from the file beside the exe
+        Dim serialStoreData As New Xml.Serialization.XmlSerializer(GetType(clsStoreData))
+        Dim fsStoreData As New IO.FileStream(IO.Path.Combine(IO.Path.GetDirectoryName( _
+            Reflection.Assembly.GetExecutingAssembly().Location), "SAAPStoreData.xml"), IO.FileMode.Open)
+        MasterData = serialStoreData.Deserialize(fsStoreData)
+        fsStoreData.Close()
+
+        If SubScripPort Is Nothing Then
+            SubScripData = New StringBuilder
+            ClientStates = New Hashtable
+            SubScripPort = New clsTCPServer
+            AddHandler SubScripPort.DataReceived, AddressOf SubscripPortDataReceived
+            AddHandler SubScripPort.PortStateChanged, AddressOf SubscripPortStateChanged
+            AddHandler SubScripPort.ClientConnected, AddressOf SubscripPortClientConnected
+            AddHandler SubScripPort.ClientDisconnected, AddressOf SubscripPortClientDisconnected
+            'Empty settings listen on LISTENPORT
+            SubScripPort.PortOpen = True
+        End If
     End Sub
 
     Private Sub SendBadCommandErr(ByVal lngSubID As Long)

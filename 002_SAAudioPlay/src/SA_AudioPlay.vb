@@ -63,12 +63,14 @@ Public Class SA_AudioPlay
     ''' Set things in motion so your service can do its work.
     ''' </summary>
     Protected Overrides Sub OnStart(ByVal args() As String)
+        StartService()
     End Sub
 
     ''' <summary>
     ''' Stop this service.
     ''' </summary>
     Protected Overrides Sub OnStop()
+        SubScripPort.PortOpen = False
     End Sub
 
 End Class
