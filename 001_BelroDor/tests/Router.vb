@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Net.Sockets
 Imports System.Threading
 Imports System.Xml.Serialization
 
@@ -44,6 +45,18 @@ Friend Module Router
         'listeners start on their own threads
         Thread.Sleep(300)
     End Sub
+
+    ''' <summary>
+    ''' Takes the router's connection to a listener that plays its far end.
+    ''' </summary>
+    Friend Function Accept(ByVal Listener As TcpListener) As Peer
+        Dim dtUntil As Date = Now.AddSeconds(5)
+        Do Until Listener.Pending() OrElse Now > dtUntil
+            Thread.Sleep(50)
+        Loop
+        Assert.True(Listener.Pending())
+        Return New Peer(Listener.AcceptTcpClient())
+    End Function
 
     Friend Sub StopRouter()
         If RouteControl IsNot Nothing Then StopService()

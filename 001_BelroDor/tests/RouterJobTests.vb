@@ -118,7 +118,7 @@ Public Class RouterJobTests
         Try
             StartRouter(21060, False, Server(1, 21061), _
                 Port(2, clsPortInfo.enumPortType.enmTCPClient, "127.0.0.1,21062", strInitData:="HELLO%0D%0A"))
-            Using Far As New Peer(Remote.AcceptTcpClient()), Control As New Peer(21060), Near As New Peer(21061)
+            Using Far As Peer = Accept(Remote), Control As New Peer(21060), Near As New Peer(21061)
                 Far.WaitFor("HELLO" & vbCrLf)
                 Control.Send("ActivateRoute 1 2" & vbCrLf)
                 Control.Send("ActivateRoute 2 1" & vbCrLf)
@@ -143,7 +143,7 @@ Public Class RouterJobTests
             StartRouter(21070, False, Server(1, 21071), _
                 Port(2, clsPortInfo.enumPortType.enmAxiaDriverGPO, "127.0.0.1,93,GPO,1"), _
                 Port(3, clsPortInfo.enumPortType.enmAxiaDriverGPO, "127.0.0.1,93,GPI,2,T"))
-            Using Base As New Peer(Driver.AcceptTcpClient()), Control As New Peer(21070), Panel As New Peer(21071)
+            Using Base As Peer = Accept(Driver), Control As New Peer(21070), Panel As New Peer(21071)
                 Base.WaitFor("LOGIN" & vbCrLf & "ADD GPI" & vbCrLf & "ADD GPO" & vbCrLf)
                 Thread.Sleep(300)
                 Assert.False(Driver.Pending())
@@ -161,6 +161,20 @@ Public Class RouterJobTests
                 Base.Send("GPO 1 ready" & vbCrLf)
                 Assert.Equal("", Panel.Quiet())
             End Using
+            'Both ports move to another driver: its base is made, the old one dropped
+            Dim MovedDriver As New TcpListener(IPAddress.Parse("127.0.0.3"), 93)
+            MovedDriver.Start()
+            Try
+                WritePorts(Server(1, 21071), _
+                    Port(2, clsPortInfo.enumPortType.enmAxiaDriverGPO, "127.0.0.3,93,GPO,1"), _
+                    Port(3, clsPortInfo.enumPortType.enmAxiaDriverGPO, "127.0.0.3,93,GPI,2,T"))
+                Using Base As Peer = Accept(MovedDriver)
+                    Base.WaitFor("LOGIN" & vbCrLf)
+                    Assert.Equal("Error Getting State", GetBasePortState("127.0.0.1"))
+                End Using
+            Finally
+                MovedDriver.Stop()
+            End Try
         Finally
             Driver.Stop()
         End Try
