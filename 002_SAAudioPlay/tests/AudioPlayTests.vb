@@ -14,6 +14,8 @@ Public Class AudioPlayTests
         File.WriteAllText(Path.Combine(strAppPath, "SAAPStoreData.xml"), _
             "<clsStoreData><UserName>Player</UserName><Password>Secret</Password></clsStoreData>")
         Assert.True(StartService())
+        'the listener starts on its own thread
+        Thread.Sleep(300)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
