@@ -179,6 +179,7 @@ Public Class clsTCPConnector
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If WinsockClient IsNot Nothing Then WinsockClient.Close()
         Me.Finalize()
         GC.SuppressFinalize(Me)
     End Sub

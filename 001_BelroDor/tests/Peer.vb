@@ -61,6 +61,18 @@ Friend Class Peer
         Loop
     End Sub
 
+    ''' <summary>
+    ''' True when the other side closes the connection within two seconds.
+    ''' </summary>
+    Friend Function Closed() As Boolean
+        Dim dtUntil As Date = Now.AddSeconds(2)
+        Do Until Now > dtUntil
+            ReadAvailable()
+            If Client.Client.Poll(100000, SelectMode.SelectRead) AndAlso Client.Available = 0 Then Return True
+        Loop
+        Return False
+    End Function
+
     Friend Shared Function Refused(ByVal intPort As Integer) As Boolean
         Try
             Using Client As New TcpClient("127.0.0.1", intPort)

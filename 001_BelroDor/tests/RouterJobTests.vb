@@ -244,10 +244,12 @@ Public Class RouterJobTests
     <Fact>
     Public Sub StopServiceClosesPortsAndStoresRoutes()
         StartRouter(21120, False, Server(1, 21121), Server(2, 21122))
-        Using Control As New Peer(21120)
+        Using Control As New Peer(21120), Source As New Peer(21121)
             Control.Send("ActivateRoute 2 1" & vbCrLf)
+            Assert.True(StopService())
+            Assert.True(Control.Closed())
+            Assert.True(Source.Closed())
         End Using
-        Assert.True(StopService())
         Assert.True(Peer.Refused(21120))
         Assert.True(Peer.Refused(21121))
         Dim Stored As clsStoreRouteTable
