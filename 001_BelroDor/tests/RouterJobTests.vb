@@ -10,8 +10,6 @@ Imports System.Xml.Serialization
 Public Class RouterJobTests
     Implements IDisposable
 
-    Private Const ServerType As clsPortInfo.enumPortType = clsPortInfo.enumPortType.enmTCPServer
-
     Public Sub Dispose() Implements IDisposable.Dispose
         StopRouter()
     End Sub
