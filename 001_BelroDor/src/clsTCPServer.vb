@@ -82,24 +82,25 @@ Friend Class clsTCPServer
             'Listen, start listener thread and wait for connections
             If Me.WinsockListen Is Nothing Then
                 Me.collClients = New Collection         'Set collection of clients created by connections
+                ' Here we listen for a remote connection on our port - 8000 is the traditional port
+                ' The listener is started before its thread, so the state is right at once and a
+                ' port in use or a bad setting leaves the port closed
+                If CInt(Me.PortInfo.PortSettings) < 1 Then
+                    Me.WinsockListen = New TcpListener(Net.IPAddress.Any, 8000)
+                Else
+                    Me.WinsockListen = New TcpListener(Net.IPAddress.Any, CInt(Me.PortInfo.PortSettings))
+                End If
+                Me.WinsockListen.Start()
                 Me.threadListener = New Thread(AddressOf Me.ListenerThreadEntry)
                 Me.threadListener.Start()
             End If
         Catch ex As Exception
+            Me.WinsockListen = Nothing
             Err.Clear()
         End Try
     End Sub
 
     Protected Sub ListenerThreadEntry()
-        ' Here we listen for a remote connection on our port - 8000 is the traditional port
-
-        If CInt(Me.PortInfo.PortSettings) < 1 Then
-            Me.WinsockListen = New TcpListener(Net.IPAddress.Any, 8000)
-        Else
-            Me.WinsockListen = New TcpListener(Net.IPAddress.Any, CInt(Me.PortInfo.PortSettings))
-        End If
-
-        Me.WinsockListen.Start()
         Try
             Dim NewSocket As TcpClient
             Dim NewClient As clsTCPConnector
@@ -108,20 +109,27 @@ Friend Class clsTCPServer
             Do While True
                 'Start listerning, will pause here until a connection half completed
                 NewSocket = Me.WinsockListen.AcceptTcpClient       'Accept incoming connection
-                NewClient = New clsTCPConnector             'New client class for each connection
-                NewClient.ReceivedDataCallback = AddressOf Me.ClientReceivedData
-                NewClient.ClosedClientReport = AddressOf Me.ClientClosed
-                NewClient.AcceptConnection(NewSocket)       'accept connection does all the processing of winsock connection and then transfer to class
-                NewClient.strEOM = Me.PortInfo.PortEOM      ' Give client knowledge of our end of message setting
-                ' Bit of a guess on our unique ID - time+1 of those connected in seconds
-                NewID = Format(Now, "yyyyMMddHHmmss")
-                NewID &= CStr(collClients.Count + 1)
-                NewClient.SocketID = CLng(NewID)
-                '120704 removed invalid operand based use of NewID which (unable to convert first 3 digits to single long no)
-                Me.collClients.Add(NewClient)       ' Add to our collection of connected clients
-                ' Server tcp - no eom - sends init data to confirm connections (like VBRS232 - EOM = ETX, init = STX)
-                If Me.PortInfo.PortInitData <> Nothing Then NewClient.SendData(Me.PortInfo.PortInitData)
-                Me.TripPortStateChanged(Me.PortState, Me.PortInfo.PortID)
+                Try
+                    NewClient = New clsTCPConnector             'New client class for each connection
+                    NewClient.ReceivedDataCallback = AddressOf Me.ClientReceivedData
+                    NewClient.ClosedClientReport = AddressOf Me.ClientClosed
+                    NewClient.AcceptConnection(NewSocket)       'accept connection does all the processing of winsock connection and then transfer to class
+                    NewClient.strEOM = Me.PortInfo.PortEOM      ' Give client knowledge of our end of message setting
+                    ' Bit of a guess on our unique ID - time+1 of those connected in seconds
+                    NewID = Format(Now, "yyyyMMddHHmmss")
+                    NewID &= CStr(collClients.Count + 1)
+                    NewClient.SocketID = CLng(NewID)
+                    '120704 removed invalid operand based use of NewID which (unable to convert first 3 digits to single long no)
+                    SyncLock collClients
+                        Me.collClients.Add(NewClient)       ' Add to our collection of connected clients
+                    End SyncLock
+                    ' Server tcp - no eom - sends init data to confirm connections (like VBRS232 - EOM = ETX, init = STX)
+                    If Me.PortInfo.PortInitData <> Nothing Then NewClient.SendData(Me.PortInfo.PortInitData)
+                    Me.TripPortStateChanged(Me.PortState, Me.PortInfo.PortID)
+                Catch ex As Exception
+                    ' Drop only this connection and go on accepting
+                    NewSocket.Close()
+                End Try
 
             Loop
         Catch ex As Exception
@@ -200,23 +208,26 @@ Friend Class clsTCPServer
         Try
             SendLock.AcquireWriterLock(100) 'resource was locked with 100ms timeout
             Try
-                ' Sub ID > 0 means send to 1 connection only, else send to all 
-                If lngSubID > 0 Then
-                    For Each Client In Me.collClients
-                        Try
-                            If Client.SocketID = lngSubID Then Client.SendData(strData)         ' send to specific connection
-                        Catch ex As Exception
-                        End Try
-                    Next
-                Else
-                    ' Here we send tot he lot
-                    For Each Client In Me.collClients
-                        Try
-                            Client.SendData(strData)
-                        Catch ex As Exception
-                        End Try
-                    Next
-                End If
+                ' Clients come and go on other threads under this lock
+                SyncLock Me.collClients
+                    ' Sub ID > 0 means send to 1 connection only, else send to all 
+                    If lngSubID > 0 Then
+                        For Each Client In Me.collClients
+                            Try
+                                If Client.SocketID = lngSubID Then Client.SendData(strData)         ' send to specific connection
+                            Catch ex As Exception
+                            End Try
+                        Next
+                    Else
+                        ' Here we send tot he lot
+                        For Each Client In Me.collClients
+                            Try
+                                Client.SendData(strData)
+                            Catch ex As Exception
+                            End Try
+                        Next
+                    End If
+                End SyncLock
             Catch ex As Exception
             Finally
                 SendLock.ReleaseWriterLock()

@@ -108,12 +108,20 @@ Class clsTCPServer
 
             If WinsockListen Is Nothing Then
                 collClients = New Collection
+                ' The listener is started before its thread, so the state is right at once and
+                ' a port in use or a bad setting leaves the port closed
+                If CInt(PortInfo.PortSettings) < 1 Then
+                    WinsockListen = New TcpListener(IPAddress.Any, LISTENPORT)
+                Else
+                    WinsockListen = New TcpListener(IPAddress.Any, CInt(PortInfo.PortSettings))
+                End If
+                WinsockListen.Start()
                 threadListener = New Thread(AddressOf ListenerThreadEntry)
                 threadListener.Start()
             End If
 
         Catch ex As Exception
-
+            WinsockListen = Nothing
         End Try
 
     End Sub
@@ -133,37 +141,37 @@ Class clsTCPServer
         Dim understudy As clsTCPConnector
         Dim strID As String
 
-        If CInt(PortInfo.PortSettings) < 1 Then
-            WinsockListen = New TcpListener(IPAddress.Any, LISTENPORT)
-        Else
-            WinsockListen = New TcpListener(IPAddress.Any, CInt(PortInfo.PortSettings))
-        End If
-        WinsockListen.Start()
-
         Try
             Do
 
                 WinClient = WinsockListen.AcceptTcpClient()
-                understudy = New clsTCPConnector
-                understudy.ReceivedDataCallback = AddressOf ClientReceivedData
-                understudy.ClosedClientReport = AddressOf ClientClosed
-                understudy.AcceptConnection(WinClient)
-                understudy.strEOM = PortInfo.PortEOM
-                ' Need a unique ID to identify each connection to client
-                ' Could be the handle or just some arbitrary number.  All will work
-                ' fine not sure about one over web
-                ' I am opting to use the date together with that client's
-                ' sequence count in collection
-                strID = Format(Now(), "yyyyMMddhhmmss") & (collClients.Count + 1).ToString
-                understudy.SocketID = strID
-                collClients.Add(understudy, Nothing, Nothing, Nothing)
+                Try
+                    understudy = New clsTCPConnector
+                    understudy.ReceivedDataCallback = AddressOf ClientReceivedData
+                    understudy.ClosedClientReport = AddressOf ClientClosed
+                    understudy.AcceptConnection(WinClient)
+                    understudy.strEOM = PortInfo.PortEOM
+                    ' Need a unique ID to identify each connection to client
+                    ' Could be the handle or just some arbitrary number.  All will work
+                    ' fine not sure about one over web
+                    ' I am opting to use the date together with that client's
+                    ' sequence count in collection
+                    strID = Format(Now(), "yyyyMMddHHmmss") & (collClients.Count + 1).ToString
+                    understudy.SocketID = strID
+                    SyncLock collClients
+                        collClients.Add(understudy, Nothing, Nothing, Nothing)
+                    End SyncLock
 
-                If Not PortInfo.PortInitData = Nothing Then
-                    understudy.SendData(PortInfo.PortInitData)
-                End If
+                    If Not PortInfo.PortInitData = Nothing Then
+                        understudy.SendData(PortInfo.PortInitData)
+                    End If
 
-                TripPortStateChanged(PortState, PortInfo.PortID)
-                RaiseEvent ClientConnected(understudy.SocketID)
+                    TripPortStateChanged(PortState, PortInfo.PortID)
+                    RaiseEvent ClientConnected(understudy.SocketID)
+                Catch ex As Exception
+                    ' Drop only this connection and go on accepting
+                    WinClient.Close()
+                End Try
             Loop
 
         Catch ex As Exception
@@ -280,21 +288,27 @@ Class clsTCPServer
 
         Try
             SendLock.AcquireWriterLock(500)
-            ' If -1 send it to all clients
-            ' else send it to an identified client
-            If lngSubID > 0 Then
-                For Each understudy In collClients
-                    If understudy.SocketID = lngSubID Then
-                        understudy.SendData(strData)
-                        Exit For
+            Try
+                ' Clients come and go on other threads under this lock
+                SyncLock collClients
+                    ' If -1 send it to all clients
+                    ' else send it to an identified client
+                    If lngSubID > 0 Then
+                        For Each understudy In collClients
+                            If understudy.SocketID = lngSubID Then
+                                understudy.SendData(strData)
+                                Exit For
+                            End If
+                        Next
+                    Else
+                        For Each understudy In collClients
+                            understudy.SendData(strData)
+                        Next
                     End If
-                Next
-            Else
-                For Each understudy In collClients
-                    understudy.SendData(strData)
-                Next
-            End If
-            SendLock.ReleaseWriterLock()
+                End SyncLock
+            Finally
+                SendLock.ReleaseWriterLock()
+            End Try
         Catch ex As Exception
             Throw New Exception("TCP Server SendData Error - " & Err.Description)
         End Try

@@ -99,6 +99,20 @@ Public Class AudioPlayTests
     End Sub
 
     <Fact>
+    Public Sub PortInUseLeavesTheServerClosed()
+        Dim Busy As New Net.Sockets.TcpListener(Net.IPAddress.Any, 11052)
+        Busy.Start()
+        Try
+            Dim Server As New clsTCPServer
+            Server.PortInfo.PortSettings = "11052"
+            Server.PortOpen = True
+            Assert.False(Server.PortOpen)
+        Finally
+            Busy.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LoginCountsForItsOwnConnectionOnly()
         Using First As New Peer(LISTENPORT), Second As New Peer(LISTENPORT)
             First.Send(Login)
