@@ -68,8 +68,10 @@ Class clsGPIOClient
                 ' connection first.
                 If PortInfo.PortSettings <> OldInfo.PortSettings Then
                     If WinsockClient.Connected Then
-                        WinsockClient.Close()
+                        PortOpen = False
                     End If
+                    ' Connect only builds a new client when this is Nothing.
+                    WinsockClient = Nothing
                     Connect()
                 End If
             End If

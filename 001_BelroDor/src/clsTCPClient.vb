@@ -70,7 +70,9 @@ Friend Class clsTCPClient
             If Not WinsockClient Is Nothing Then
                 If Not WinsockClient.Connected Then boolConnect = True
                 If PortInfo.PortSettings <> OldInfo.PortSettings Then
-                    If WinsockClient.Connected Then WinsockClient.Close()
+                    If WinsockClient.Connected Then Me.PortOpen = False
+                    ' Connect only builds a new client when this is Nothing.
+                    WinsockClient = Nothing
                     Me.Connect()
                 End If
             End If
@@ -95,7 +97,7 @@ Friend Class clsTCPClient
         Set(ByVal value As Boolean)
             Try
                 If WinsockClient Is Nothing Then
-                    Call Connect()
+                    If value Then Call Connect()
                 Else
                     If WinsockClient.Connected Then
                         If Not value Then
@@ -103,6 +105,8 @@ Friend Class clsTCPClient
                             ' set is not taken as a lost link and reconnected.
                             timTestOpen.Enabled = False
                             WinsockClient.Close()
+                            ' Cleared so that opening the port again connects anew.
+                            WinsockClient = Nothing
                             TripPortStateChanged(PortState, PortInfo.PortID)
                         End If
                     Else
@@ -131,7 +135,7 @@ Friend Class clsTCPClient
                 If strParts.GetUpperBound(0) >= 1 Then
                     WinsockClient.BeginConnect( _
                         strParts(0), CInt(strParts(1)), _
-                            New AsyncCallback(AddressOf ConnectCallback), Nothing)
+                            New AsyncCallback(AddressOf ConnectCallback), WinsockClient)
 
                 End If
             End If
@@ -142,10 +146,14 @@ Friend Class clsTCPClient
 
     Private Sub ConnectCallback(ByVal ar As System.IAsyncResult)
         Try
+            ' A client that was replaced or dropped while it connected is only closed.
+            If ar.AsyncState IsNot WinsockClient Then ar.AsyncState.Close() : Exit Sub
             ' Success is read from Connected instead of calling EndConnect, so a failed
             ' attempt raises nothing here.
             If WinsockClient.Connected Then
                 streamSocket = WinsockClient.GetStream 'make sure to close this
+                ' Cleared before the new send thread first looks at it.
+                boolAbort = False
 
                 'make a thread to send (multiple TCP writes can be blocking)
                 'multiple TCP reads may be blocking , so we need an IO pump for that too
@@ -157,10 +165,10 @@ Friend Class clsTCPClient
                 timTestOpen.Enabled = True
                 TripPortStateChanged(PortState, PortInfo.PortID)
                 If PortInfo.PortInitData <> vbNullString Then SendData(PortInfo.PortInitData)
-                boolAbort = False
             Else
-                ' Dropping the client lets the next Connect proceed. timReconnect retries
-                ' after 2 seconds, so failures repeat every 2 seconds until one succeeds.
+                ' Closing and dropping the client lets the next Connect proceed. timReconnect
+                ' retries after 2 seconds, so failures repeat every 2 seconds until one succeeds.
+                WinsockClient.Close()
                 WinsockClient = Nothing
                 timReconnect.Enabled = True
             End If
@@ -311,11 +319,11 @@ Friend Class clsTCPClient
             Catch ex As Exception 'trap any errors during streamSocket.Read
 
                 ' After a read error the loop keeps reading unless the client is gone or its
-                ' socket is no longer connected.
+                ' socket is closed or no longer connected.
                 If WinsockClient Is Nothing Then
                     Exit Do
                 Else
-                    If Not WinsockClient.Client.Connected Then
+                    If WinsockClient.Client Is Nothing OrElse Not WinsockClient.Client.Connected Then
                         Exit Do
                     End If
                 End If
@@ -327,6 +335,12 @@ Friend Class clsTCPClient
     End Sub
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
+        ' The timers are stopped first so that nothing reconnects, and closing the client
+        ' ends its stream and both I/O threads.
+        timTestOpen.Enabled = False
+        timReconnect.Enabled = False
+        If PortOpen Then WinsockClient.Close()
+        WinsockClient = Nothing
         Finalize()
         GC.SuppressFinalize(Me)
     End Sub

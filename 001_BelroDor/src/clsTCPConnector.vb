@@ -105,6 +105,7 @@ Public Class clsTCPConnector
 
             Loop
         Catch ex As Exception
+            boolPortErrorOrRemoteClosed = True      ' A failed write closes this port too
             Err.Clear()
         End Try
     End Sub
@@ -166,7 +167,7 @@ Public Class clsTCPConnector
                         ReceivedDataCallback.Invoke(strReceived, SocketID)          'Use function delegate to return to base class
                     End If
                 Catch ex As Exception
-                    If WinsockClient.Client.Connected = False Then
+                    If WinsockClient.Client Is Nothing OrElse WinsockClient.Client.Connected = False Then
                         Err.Clear()
                         Exit Do
                     Else
@@ -179,6 +180,8 @@ Public Class clsTCPConnector
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        'Stop the closed check, then closing the client ends its stream and both threads
+        timTestOpen.Dispose()
         If WinsockClient IsNot Nothing Then WinsockClient.Close()
         Me.Finalize()
         GC.SuppressFinalize(Me)

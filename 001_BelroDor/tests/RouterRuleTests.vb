@@ -1,3 +1,7 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+
 ''' <summary>
 ''' The rules the router's jobs rest on.
 ''' </summary>
@@ -61,6 +65,52 @@ Public Class RouterRuleTests
             GPIO.PortInfo = New clsPortInfo With {.PortSettings = strSettings}
             Assert.Equal("GPIO Port Error Getting State", GPIO.PortState)
         Next
+    End Sub
+
+    <Fact>
+    Public Sub TcpClientFollowsNewSettingsAndLetsGoWhenDisposed()
+        Dim First As New TcpListener(IPAddress.Loopback, 21210), Second As New TcpListener(IPAddress.Loopback, 21211)
+        First.Start()
+        Second.Start()
+        Try
+            Dim Client As New clsTCPClient
+            Client.PortInfo = New clsPortInfo With {.PortSettings = "127.0.0.1,21210"}
+            Client.PortOpen = True
+            Using Far As Peer = Accept(First)
+                Client.PortInfo = New clsPortInfo With {.PortSettings = "127.0.0.1,21211"}
+                Assert.True(Far.Closed())
+            End Using
+            Using Far As Peer = Accept(Second)
+                Client.Dispose()
+                Assert.True(Far.Closed())
+            End Using
+            Thread.Sleep(600)
+            Assert.False(Second.Pending())
+        Finally
+            First.Stop()
+            Second.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DisposedServerClientIsClosedAndNotReportedAgain()
+        Dim Listener As New TcpListener(IPAddress.Loopback, 21212)
+        Listener.Start()
+        Try
+            Using Far As New Peer(21212)
+                Dim intReports As Integer
+                Dim Connector As New clsTCPConnector
+                Connector.ReceivedDataCallback = Sub(strData As String, lngID As Long) Exit Sub
+                Connector.ClosedClientReport = Sub(Closed As clsTCPConnector) intReports += 1
+                Connector.AcceptConnection(Listener.AcceptTcpClient())
+                Connector.Dispose()
+                Assert.True(Far.Closed())
+                Thread.Sleep(600)
+                Assert.Equal(0, intReports)
+            End Using
+        Finally
+            Listener.Stop()
+        End Try
     End Sub
 
     <Fact>
