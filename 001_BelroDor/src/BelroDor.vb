@@ -15,6 +15,8 @@ Public Class BelroDor
             End If
         Catch SysException As Exception
             EventLog.WriteEntry(Err.Description)
+            ' Thrown on, so that the service is not reported as running.
+            Throw
         End Try
     End Sub
 

@@ -118,9 +118,9 @@ Module DataMod
             Dim serialMasterSettings As XmlSerializer
             'Read Master Settings from File
             serialMasterSettings = New XmlSerializer(GetType(clsMasterSettings))
-            Dim fsMasterSettings As New FileStream(strApplicationPath & "SAPRMasterSettings.xml", FileMode.Open)
-            MasterSettingsStorageMaster = serialMasterSettings.Deserialize(fsMasterSettings)
-            fsMasterSettings.Close()
+            Using fsMasterSettings As New FileStream(strApplicationPath & "SAPRMasterSettings.xml", FileMode.Open)
+                MasterSettingsStorageMaster = serialMasterSettings.Deserialize(fsMasterSettings)
+            End Using
 
             MasterSettings = MasterSettingsStorageMaster
         Catch ex As InvalidOperationException
@@ -135,9 +135,9 @@ Module DataMod
             Dim serialPortSettings As XmlSerializer
             'Read Port Settings from File
             serialPortSettings = New XmlSerializer(GetType(clsFilePortSettings))
-            Dim fsPortSettings As New FileStream(strApplicationPath & "SAPRPortSettings.xml", FileMode.Open)
-            FileSettingsStorageMaster = serialPortSettings.Deserialize(fsPortSettings)
-            fsPortSettings.Close()
+            Using fsPortSettings As New FileStream(strApplicationPath & "SAPRPortSettings.xml", FileMode.Open)
+                FileSettingsStorageMaster = serialPortSettings.Deserialize(fsPortSettings)
+            End Using
 
             Return FileSettingsStorageMaster
         Catch ex As InvalidOperationException
@@ -335,8 +335,9 @@ Module DataMod
             Dim StoreRouteList As New clsStoreRouteTable
             Dim serialRouteStore As New XmlSerializer(GetType(clsStoreRouteTable))
             Dim fsRouteStoreFile As New FileStream(strApplicationPath & "SAPRRouteTable.xml", FileMode.Open)
-            StoreRouteList = serialRouteStore.Deserialize(fsRouteStoreFile)
-            fsRouteStoreFile.Close()
+            Using fsRouteStoreFile
+                StoreRouteList = serialRouteStore.Deserialize(fsRouteStoreFile)
+            End Using
 
             'Load Route Table
             For tempRouteIndex = 0 To StoreRouteList.arrRoutes.GetUpperBound(0)
@@ -355,8 +356,9 @@ Module DataMod
                 serialRouteStore = New XmlSerializer(GetType(clsStoreRouteTable))
                 If File.Exists(strApplicationPath & "SAPRMultiplexTable.xml") Then
                     fsRouteStoreFile = New FileStream(strApplicationPath & "SAPRMultiplexTable.xml", FileMode.Open)
-                    StoreRouteList = serialRouteStore.Deserialize(fsRouteStoreFile)
-                    fsRouteStoreFile.Close()
+                    Using fsRouteStoreFile
+                        StoreRouteList = serialRouteStore.Deserialize(fsRouteStoreFile)
+                    End Using
                     MultiplexTable = New clsSearchGrid(0, 2)
                     For tempRouteIndex = 0 To StoreRouteList.arrRoutes.GetUpperBound(0)
                         MultiplexTable.AddRow()
@@ -803,9 +805,8 @@ Module DataMod
 
                                     End If
 
-                                    intActivationSource = CInt(arrMultiplexers(0))
-
-                                    If IsNumeric(intActivationSource) Then
+                                    If IsNumeric(arrMultiplexers(0)) Then
+                                        intActivationSource = CInt(arrMultiplexers(0))
                                         intTempIndex = RouteTable.FindNext(1, 1, intActivationDest)
                                         If intTempIndex > -1 Then
                                             intOldSource = RouteTable(intTempIndex, 0)

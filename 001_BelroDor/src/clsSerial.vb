@@ -196,7 +196,9 @@ Friend Class clsSerial
             End If
 
         Catch ex As Exception
-            Throw New Exception("Serial Port DataReceived Error - " & Err.Description)
+            ' This runs on the serial port's own event thread, where an exception thrown on
+            ' would end the whole process, so the error goes no further.
+            Err.Clear()
         End Try
     End Sub
 

@@ -83,7 +83,7 @@ Public Class RouterJobTests
     Public Sub UnknownCommandsAndPortsGiveError()
         StartRouter(21040, False, Server(1, 21041), Server(2, 21042))
         Using Control As New Peer(21040)
-            For Each strCommand As String In New String() {"Bogus", "ActivateRoute 9 1", "ActivateRoute x 1", "ActivateRoute 2", _
+            For Each strCommand As String In New String() {"Bogus", "ActivateRoute 9 1", "ActivateRoute x 1", "ActivateRoute 2 x", "ActivateRoute 2", _
                                                              "RouteStat 9", "PortState 9", "PortName 9"}
                 Control.Send(strCommand & vbCrLf)
                 Assert.Equal("Error" & vbCrLf & ">>", Control.WaitFor(">>").Replace(vbCrLf & vbCrLf, vbCrLf))
@@ -111,7 +111,7 @@ Public Class RouterJobTests
 
     <Fact>
     Public Sub TcpClientPortConnectsSendsInitDataAndRoutesBothWays()
-        Dim Remote As New TcpListener(IPAddress.Loopback, 21062)
+        Dim Remote As New TcpListener(IPAddress.Loopback, 21062), Moved As New TcpListener(IPAddress.Loopback, 21063)
         Remote.Start()
         Try
             StartRouter(21060, False, Server(1, 21061), _
@@ -126,9 +126,33 @@ Public Class RouterJobTests
                 Near.WaitFor("abc" & vbCrLf)
                 Near.Send("xyz" & vbCrLf)
                 Far.WaitFor("xyz" & vbCrLf)
+                'Its settings edited while running: it leaves the old host for the new one
+                Moved.Start()
+                WritePorts(Server(1, 21061), _
+                    Port(2, clsPortInfo.enumPortType.enmTCPClient, "127.0.0.1,21063", strInitData:="HELLO%0D%0A"))
+                Assert.True(Far.Closed())
+                Using MovedFar As Peer = Accept(Moved)
+                    MovedFar.WaitFor("HELLO" & vbCrLf)
+                End Using
             End Using
         Finally
             Remote.Stop()
+            Moved.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TcpServerPortOnAPortInUseStaysClosedWhileTheRestRuns()
+        Dim Busy As New TcpListener(IPAddress.Any, 21132)
+        Busy.Start()
+        Try
+            StartRouter(21130, False, Server(1, 21131), Server(2, 21132))
+            Using Control As New Peer(21130), Open As New Peer(21131)
+                Control.Send("PortState" & vbCrLf)
+                Control.WaitFor("PortState 2 TCPServer Not Connected" & vbTab & "21132")
+            End Using
+        Finally
+            Busy.Stop()
         End Try
     End Sub
 

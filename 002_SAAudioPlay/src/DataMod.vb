@@ -160,10 +160,10 @@ Module DataMod
     Friend Sub RefreshPorts()
         'The login is read from the file beside the exe
         Dim serialStoreData As New Xml.Serialization.XmlSerializer(GetType(clsStoreData))
-        Dim fsStoreData As New IO.FileStream(IO.Path.Combine(IO.Path.GetDirectoryName( _
+        Using fsStoreData As New IO.FileStream(IO.Path.Combine(IO.Path.GetDirectoryName( _
             Reflection.Assembly.GetExecutingAssembly().Location), "SAAPStoreData.xml"), IO.FileMode.Open)
-        MasterData = serialStoreData.Deserialize(fsStoreData)
-        fsStoreData.Close()
+            MasterData = serialStoreData.Deserialize(fsStoreData)
+        End Using
 
         If SubScripPort Is Nothing Then
             SubScripData = New StringBuilder
