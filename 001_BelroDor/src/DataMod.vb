@@ -203,10 +203,10 @@ Module DataMod
 
                                 If TempPort.PortInfo.PortSettings <> .PortSettings Then
                                     'Update Port Settings
-                                    Dim PortIsPorpNOW As Boolean = TempPort.PortOpen
+                                    Dim blnPortWasOpen As Boolean = TempPort.PortOpen
                                     TempPort.PortOpen = False
                                     TempPort.PortInfo = FileSettingsStorageMaster.arrPorts(intPortIndex)
-                                    If PortIsPorpNOW Then TempPort.PortOpen = True
+                                    If blnPortWasOpen Then TempPort.PortOpen = True
                                 End If
                             End If
                         End With
@@ -247,7 +247,7 @@ Module DataMod
     Friend Sub DataReceivedHandler(ByVal strData As String, ByVal lngID As Long, ByVal lngSubID As Long)
         Try
             Dim blnGPIO As Boolean
-            Dim GPIOCollection As New Collection
+            Dim collDestinations As New Collection
             Dim TempPort As IPort
             Dim intRowIndex As Integer
             Dim strVisibleData As String
@@ -297,7 +297,7 @@ Module DataMod
                 'Get Map
                 intRowIndex = RouteTable.FindNext(1, 0, lngID)
                 While intRowIndex <> -1
-                    GPIOCollection.Add(RouteTable(intRowIndex, 1))
+                    collDestinations.Add(RouteTable(intRowIndex, 1))
                     If intRowIndex >= RouteTable.RowCount - 1 Then Exit While
                     intRowIndex = RouteTable.FindNext(intRowIndex + 1, 0, lngID)
                 End While
@@ -305,14 +305,14 @@ Module DataMod
                 'Get Multiplexer Additions
                 intRowIndex = MultiplexTable.FindNext(1, 0, lngID)
                 While intRowIndex <> -1
-                    GPIOCollection.Add(MultiplexTable(intRowIndex, 1))
+                    collDestinations.Add(MultiplexTable(intRowIndex, 1))
                     If intRowIndex >= MultiplexTable.RowCount - 1 Then Exit While
                     intRowIndex = MultiplexTable.FindNext(intRowIndex + 1, 0, lngID)
                 End While
 
-                For intRowIndex = 1 To GPIOCollection.Count
+                For intRowIndex = 1 To collDestinations.Count
                     For Each TempPort In arrAllPorts
-                        If TempPort.PortInfo.PortID = CLng(GPIOCollection(intRowIndex)) Then
+                        If TempPort.PortInfo.PortID = CLng(collDestinations(intRowIndex)) Then
                             'Send Text
                             TempPort.SendData(strVisibleData)
                             Exit For
@@ -601,12 +601,12 @@ Module DataMod
         Try
             Dim dblA As Double
             Dim dblN As Double
-            Dim lngDiv As Double
+            Dim dblDiv As Double
             Dim strIP As String
             If lngNumber >= 16777216 Then
                 dblA = Int(lngNumber / 16777216)
-                lngDiv = dblA * 16777216
-                dblN = lngNumber - lngDiv
+                dblDiv = dblA * 16777216
+                dblN = lngNumber - dblDiv
             Else
                 dblA = 0
                 dblN = lngNumber
@@ -614,8 +614,8 @@ Module DataMod
             strIP = Trim(Str(dblA)) & "."
             If dblN >= 65536 Then
                 dblA = Int(dblN / 65536)
-                lngDiv = dblA * 65536
-                dblN = dblN - lngDiv
+                dblDiv = dblA * 65536
+                dblN = dblN - dblDiv
             Else
                 dblA = 0
                 dblN = dblN
@@ -623,8 +623,8 @@ Module DataMod
             strIP = strIP & Trim(Str(dblA)) & "."
             If dblN >= 256 Then
                 dblA = Int(dblN / 256)
-                lngDiv = dblA * 256
-                dblN = dblN - lngDiv
+                dblDiv = dblA * 256
+                dblN = dblN - dblDiv
             Else
                 dblA = 0
                 dblN = dblN
@@ -685,15 +685,15 @@ Module DataMod
 
     Private Function UnescapeString(ByVal strData As String) As String
         Try
-            Dim intRowIndex As Integer
+            Dim intPosition As Integer
             UnescapeString = strData
-            intRowIndex = InStr(1, UnescapeString, "%", CompareMethod.Binary)
-            Do While intRowIndex <> 0
-                If intRowIndex > 0 AndAlso Len(UnescapeString) > intRowIndex + 1 AndAlso IsNumeric("&H" & UnescapeString.Substring(intRowIndex, 2)) = True Then
-                    UnescapeString = Replace(UnescapeString, UnescapeString.Substring(intRowIndex - 1, 3), Chr("&H" & UnescapeString.Substring(intRowIndex, 2)), 1, -1, CompareMethod.Binary)
+            intPosition = InStr(1, UnescapeString, "%", CompareMethod.Binary)
+            Do While intPosition <> 0
+                If intPosition > 0 AndAlso Len(UnescapeString) > intPosition + 1 AndAlso IsNumeric("&H" & UnescapeString.Substring(intPosition, 2)) = True Then
+                    UnescapeString = Replace(UnescapeString, UnescapeString.Substring(intPosition - 1, 3), Chr("&H" & UnescapeString.Substring(intPosition, 2)), 1, -1, CompareMethod.Binary)
                 End If
-                If intRowIndex >= Len(UnescapeString) Then Exit Do
-                intRowIndex = InStr(intRowIndex + 1, UnescapeString, "%", CompareMethod.Binary)
+                If intPosition >= Len(UnescapeString) Then Exit Do
+                intPosition = InStr(intPosition + 1, UnescapeString, "%", CompareMethod.Binary)
             Loop
 
         Catch ex As Exception
@@ -739,8 +739,8 @@ Module DataMod
         Dim strCommand As String = Nothing
         Dim lngSaveSID As Long = lngSubID
         Try
-            Dim arrLines() As String
             Dim arrParams() As String
+            Dim arrLines() As String
             Dim arrMultiplexers() As String
             Dim blnHelpReturn As Boolean
             blnHelpReturn = False
@@ -756,23 +756,23 @@ Module DataMod
             strTempData = Replace(strData, vbCr, vbNullString)
             strTempData = Trim(Replace(strTempData, vbLf, vbNullString))
 
-            arrLines = Split(strTempData, " ")
+            arrParams = Split(strTempData, " ")
             'Check for Help Request
-            If arrLines.GetUpperBound(0) > 0 Then
-                If arrLines(1) = "?" Then
+            If arrParams.GetUpperBound(0) > 0 Then
+                If arrParams(1) = "?" Then
                     blnHelpReturn = True
-                    RouteControl.SendData(RetrieveHelp(arrLines(0)), lngSaveSID)
+                    RouteControl.SendData(RetrieveHelp(arrParams(0)), lngSaveSID)
                 End If
             End If
 
             If Not blnHelpReturn Then
                 'Process Commands
-                Select Case LCase(arrLines(0))
+                Select Case LCase(arrParams(0))
                     Case "activateroute"
-                        If arrLines.GetUpperBound(0) > 1 Then
-                            If IsNumeric(arrLines(1)) Then
-                                intActivationDest = CInt(arrLines(1))
-                                strMultiplexAdditions = arrLines(2)
+                        If arrParams.GetUpperBound(0) > 1 Then
+                            If IsNumeric(arrParams(1)) Then
+                                intActivationDest = CInt(arrParams(1))
+                                strMultiplexAdditions = arrParams(2)
                                 arrMultiplexers = Split(strMultiplexAdditions, "_")
 
                                 If intActivationDest > 0 Then
@@ -789,8 +789,8 @@ Module DataMod
                                                     MultiplexTable.AddRow()
                                                     MultiplexTable(MultiplexTable.RowCount - 1, 0) = intMultiplexer
                                                     MultiplexTable(MultiplexTable.RowCount - 1, 1) = intActivationDest
-                                                    If arrLines.GetUpperBound(0) > 2 Then
-                                                        If LCase(arrLines(3)) = "true" Then
+                                                    If arrParams.GetUpperBound(0) > 2 Then
+                                                        If LCase(arrParams(3)) = "true" Then
                                                             MultiplexTable(MultiplexTable.RowCount - 1, 2) = 1
                                                         Else
                                                             MultiplexTable(MultiplexTable.RowCount - 1, 2) = 0
@@ -882,9 +882,9 @@ Module DataMod
                         End If
                         RouteControl.SendData(strCommand & vbNewLine & ">>", lngSaveSID)
                     Case "routestat"
-                        If arrLines.GetUpperBound(0) > 0 Then
-                            If IsNumeric(arrLines(1)) Then
-                                intTempIndex = RouteTable.FindNext(1, 1, CInt(arrLines(1)))
+                        If arrParams.GetUpperBound(0) > 0 Then
+                            If IsNumeric(arrParams(1)) Then
+                                intTempIndex = RouteTable.FindNext(1, 1, CInt(arrParams(1)))
                                 If intTempIndex > -1 Then
                                     If RouteTable(intTempIndex, 2) = 0 Then
                                         strCommand = "RouteStat " & RouteTable(intTempIndex, 1) & _
@@ -902,30 +902,30 @@ Module DataMod
                                 strCommand = "Error" & vbNewLine
                             End If
                         Else
-                            ReDim arrParams(RouteTable.RowCount - 2)
+                            ReDim arrLines(RouteTable.RowCount - 2)
                             For intSearchRowIndex = 1 To RouteTable.RowCount - 1
                                 If RouteTable(intSearchRowIndex, 2) = 0 Then
 
-                                    arrParams(intSearchRowIndex - 1) = "RouteStat " & RouteTable(intSearchRowIndex, 1) & _
+                                    arrLines(intSearchRowIndex - 1) = "RouteStat " & RouteTable(intSearchRowIndex, 1) & _
                                         " " & RouteTable(intSearchRowIndex, 0) & GetMultiplexAddendum(RouteTable(intSearchRowIndex, 1)) & " False"
 
                                 Else
 
-                                    arrParams(intSearchRowIndex - 1) = "RouteStat " & RouteTable(intSearchRowIndex, 1) & _
+                                    arrLines(intSearchRowIndex - 1) = "RouteStat " & RouteTable(intSearchRowIndex, 1) & _
                                         " " & RouteTable(intSearchRowIndex, 0) & GetMultiplexAddendum(RouteTable(intSearchRowIndex, 1)) & " True"
 
                                 End If
                             Next
-                            strCommand = Join(arrParams, vbNewLine) & vbNewLine
+                            strCommand = Join(arrLines, vbNewLine) & vbNewLine
                         End If
                         RouteControl.SendData(strCommand & vbNewLine & ">>", lngSaveSID)
                     Case "portstate"
                         strCommand = Nothing
-                        If arrLines.GetUpperBound(0) > 0 Then
-                            If IsNumeric(arrLines(1)) Then
+                        If arrParams.GetUpperBound(0) > 0 Then
+                            If IsNumeric(arrParams(1)) Then
                                 Dim TempPort As IPort
                                 For Each TempPort In arrAllPorts
-                                    If TempPort.PortInfo.PortID = CLng(arrLines(1)) Then
+                                    If TempPort.PortInfo.PortID = CLng(arrParams(1)) Then
                                         strCommand = "PortState " & TempPort.PortInfo.PortID & " " & TempPort.PortState & vbNewLine
                                         Exit For
                                     End If
@@ -934,13 +934,13 @@ Module DataMod
                                 strCommand = "Error" & vbNewLine
                             End If
                         Else
-                            ReDim arrParams(arrAllPorts.Count)
+                            ReDim arrLines(arrAllPorts.Count)
                             For intSearchRowIndex = 0 To arrAllPorts.Count - 1
                                 Dim TempPort As IPort
                                 TempPort = arrAllPorts.Item(intSearchRowIndex)
-                                arrParams(intSearchRowIndex) = "PortState " & TempPort.PortInfo.PortID & " " & TempPort.PortState
+                                arrLines(intSearchRowIndex) = "PortState " & TempPort.PortInfo.PortID & " " & TempPort.PortState
                             Next
-                            strCommand = Join(arrParams, vbNewLine)
+                            strCommand = Join(arrLines, vbNewLine)
                         End If
                         If strCommand <> Nothing Then
                             RouteControl.SendData(strCommand & vbNewLine & ">>", lngSaveSID)
@@ -949,12 +949,12 @@ Module DataMod
                         End If
                     Case "portnames", "portname"
                         strCommand = Nothing
-                        If arrLines.GetUpperBound(0) > 0 Then
-                            If IsNumeric(arrLines(1)) Then
+                        If arrParams.GetUpperBound(0) > 0 Then
+                            If IsNumeric(arrParams(1)) Then
                                 Dim TempPort As IPort
                                 For intSearchRowIndex = 0 To arrAllPorts.Count - 1
                                     TempPort = arrAllPorts.Item(intSearchRowIndex)
-                                    If TempPort.PortInfo.PortID = CLng(arrLines(1)) Then
+                                    If TempPort.PortInfo.PortID = CLng(arrParams(1)) Then
                                         strCommand = "PortName " & TempPort.PortInfo.PortID & " " & _
                                             TempPort.PortInfo.PortName & vbTab & TempPort.PortInfo.PortDescription
                                         Exit For
@@ -964,14 +964,14 @@ Module DataMod
                                 strCommand = "Error" & vbNewLine
                             End If
                         Else
-                            ReDim arrParams(arrAllPorts.Count)
+                            ReDim arrLines(arrAllPorts.Count)
                             For intSearchRowIndex = 0 To arrAllPorts.Count - 1
                                 Dim TempPort As IPort
                                 TempPort = arrAllPorts.Item(intSearchRowIndex)
-                                arrParams(intSearchRowIndex) = "PortName " & TempPort.PortInfo.PortID & " " & _
+                                arrLines(intSearchRowIndex) = "PortName " & TempPort.PortInfo.PortID & " " & _
                                     TempPort.PortInfo.PortName & vbTab & TempPort.PortInfo.PortDescription
                             Next
-                            strCommand = Join(arrParams, vbNewLine)
+                            strCommand = Join(arrLines, vbNewLine)
                         End If
                         If strCommand <> Nothing Then
                             RouteControl.SendData(strCommand & vbNewLine & ">>", lngSaveSID)
@@ -979,8 +979,8 @@ Module DataMod
                             RouteControl.SendData("Error" & vbNewLine & ">>", lngSaveSID)
                         End If
                     Case "?"
-                        If arrLines.GetUpperBound(0) > 0 Then
-                            RouteControl.SendData(RetrieveHelp(arrLines(1)), lngSaveSID)
+                        If arrParams.GetUpperBound(0) > 0 Then
+                            RouteControl.SendData(RetrieveHelp(arrParams(1)), lngSaveSID)
                         Else
                             RouteControl.SendData(RetrieveHelp(), lngSaveSID)
                         End If
