@@ -74,13 +74,13 @@ Public Class clsTCPConnector
     End Sub
 
     Protected Sub SendThreadEntry()
-        Dim abc As ASCIIEncoding
+        Dim encoding As ASCIIEncoding
         Dim strTemp As String
         Dim SendCopy As New Queue
 
         Try
 
-            abc = New ASCIIEncoding
+            encoding = New ASCIIEncoding
 
             Do While True
                 Thread.Sleep(5)
@@ -99,7 +99,7 @@ Public Class clsTCPConnector
                 SendLock.ReleaseWriterLock()
 
                 For Each strTemp In SendCopy
-                    Me.streamSocket.Write(abc.GetBytes(strTemp), 0, Len(strTemp))
+                    Me.streamSocket.Write(encoding.GetBytes(strTemp), 0, Len(strTemp))
                 Next
 
 
@@ -218,9 +218,9 @@ Public Class clsTCPConnector
         Try
             If Me.WinsockClient.Connected Then
 
-                [SendLock].AcquireWriterLock(100)
+                Me.SendLock.AcquireWriterLock(100)
                 Try
-                    Me.SendList.Enqueue(CType(strData, Object))
+                    Me.SendList.Enqueue(strData)
                 Catch ex As Exception
                     Err.Clear()
                 Finally
