@@ -135,10 +135,10 @@ Public Class clsSearchGrid
         FindNext = -1
         'check that row and column exist
         If intStart <= prvtArrGrid(0).Count - 1 And intColumn <= prvtArrGrid.GetUpperBound(0) Then
-            For intCInd As Integer = intStart To prvtArrGrid(intColumn).Count - 1
-                If prvtArrGrid(intColumn).Item(intCInd) = intValue Then
+            For intRInd As Integer = intStart To prvtArrGrid(intColumn).Count - 1
+                If prvtArrGrid(intColumn).Item(intRInd) = intValue Then
                     'found the value
-                    FindNext = intCInd : Exit For
+                    FindNext = intRInd : Exit For
                 End If
             Next
         Else

@@ -144,7 +144,7 @@ Friend Class clsSerial
         Dim Position As Integer
         Dim IncomingDataString As String
         Dim EOM_With_Data As Boolean
-        Dim terminator As Integer
+        Dim UpperBound As Integer
         Dim MessageArray() As String
         Dim DataString As String
 
@@ -176,14 +176,14 @@ Friend Class clsSerial
                     IncomingData.Length = 0
                     If EOM_With_Data = False Then
                         ' if not, the last message is a continuation of the next
-                        terminator = MessageArray.GetUpperBound(0) - 1
+                        UpperBound = MessageArray.GetUpperBound(0) - 1
                         IncomingData.Append(MessageArray(MessageArray.GetUpperBound(0)))
                     Else
-                        terminator = MessageArray.GetUpperBound(0)
+                        UpperBound = MessageArray.GetUpperBound(0)
                     End If
 
                     ' Trip the data received for everything except the EOM
-                    For Position = 0 To terminator
+                    For Position = 0 To UpperBound
                         ' The marker is added back, so every message handed on ends with
                         ' PortEOM.
                         IncomingDataString = MessageArray(Position) & PortInfo.PortEOM

@@ -255,7 +255,7 @@ Friend Class clsTCPClient
 
     Protected Sub ReceiveThreadEntry()
         Dim DataArray() As Byte
-        Dim DataValue As Integer
+        Dim BytesRead As Integer
         Dim IncomingData As New System.Text.StringBuilder()
         Dim IncomingDataString As String
         Dim MessageArray() As String
@@ -269,16 +269,16 @@ Friend Class clsTCPClient
         Do
             Try
                 'This will block
-                DataValue = streamSocket.Read(DataArray, 0, WinsockClient.ReceiveBufferSize)
+                BytesRead = streamSocket.Read(DataArray, 0, WinsockClient.ReceiveBufferSize)
 
                 ' Read returns 0 when the remote side has closed the connection.
-                If Not WinsockClient.Connected Or DataValue = 0 Then
+                If Not WinsockClient.Connected Or BytesRead = 0 Then
                     Exit Do
                 Else
                     If Not strEOM = vbNullString Then
                         Try
                             'If EOM is defined, buffer data until it shows up completely
-                            IncomingData.Append(System.Text.Encoding.ASCII.GetString(DataArray, 0, DataValue))
+                            IncomingData.Append(System.Text.Encoding.ASCII.GetString(DataArray, 0, BytesRead))
                             IncomingDataString = IncomingData.ToString
                             If InStr(IncomingDataString, strEOM) > 0 Then
                                 ' we have a full message
@@ -312,7 +312,7 @@ Friend Class clsTCPClient
                             IncomingData.Length = 0
                         End Try
                     Else ' no EOM string is defined, process the data as it comes
-                        IncomingDataString = System.Text.Encoding.ASCII.GetString(DataArray, 0, DataValue)
+                        IncomingDataString = System.Text.Encoding.ASCII.GetString(DataArray, 0, BytesRead)
                         TripDataReceived(IncomingDataString, PortInfo.PortID)
                     End If
                 End If
