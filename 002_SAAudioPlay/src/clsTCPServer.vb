@@ -138,7 +138,7 @@ Class clsTCPServer
         '=========================================================================
 
         Dim WinClient As TcpClient
-        Dim understudy As clsTCPConnector
+        Dim Client As clsTCPConnector
         Dim strID As String
 
         Try
@@ -146,28 +146,28 @@ Class clsTCPServer
 
                 WinClient = WinsockListen.AcceptTcpClient()
                 Try
-                    understudy = New clsTCPConnector
-                    understudy.ReceivedDataCallback = AddressOf ClientReceivedData
-                    understudy.ClosedClientReport = AddressOf ClientClosed
-                    understudy.AcceptConnection(WinClient)
-                    understudy.strEOM = PortInfo.PortEOM
+                    Client = New clsTCPConnector
+                    Client.ReceivedDataCallback = AddressOf ClientReceivedData
+                    Client.ClosedClientReport = AddressOf ClientClosed
+                    Client.AcceptConnection(WinClient)
+                    Client.strEOM = PortInfo.PortEOM
                     ' Need a unique ID to identify each connection to client
                     ' Could be the handle or just some arbitrary number.  All will work
                     ' fine not sure about one over web
                     ' I am opting to use the date together with that client's
                     ' sequence count in collection
                     strID = Format(Now(), "yyyyMMddHHmmss") & (collClients.Count + 1).ToString
-                    understudy.SocketID = strID
+                    Client.SocketID = strID
                     SyncLock collClients
-                        collClients.Add(understudy, Nothing, Nothing, Nothing)
+                        collClients.Add(Client)
                     End SyncLock
 
                     If Not PortInfo.PortInitData = Nothing Then
-                        understudy.SendData(PortInfo.PortInitData)
+                        Client.SendData(PortInfo.PortInitData)
                     End If
 
                     TripPortStateChanged(PortState, PortInfo.PortID)
-                    RaiseEvent ClientConnected(understudy.SocketID)
+                    RaiseEvent ClientConnected(Client.SocketID)
                 Catch ex As Exception
                     ' Drop only this connection and go on accepting
                     WinClient.Close()
@@ -284,7 +284,7 @@ Class clsTCPServer
         '   DEPENDS ON:           none
         '=========================================================================
 
-        Dim understudy As clsTCPConnector
+        Dim Client As clsTCPConnector
 
         Try
             SendLock.AcquireWriterLock(500)
@@ -294,15 +294,15 @@ Class clsTCPServer
                     ' If -1 send it to all clients
                     ' else send it to an identified client
                     If lngSubID > 0 Then
-                        For Each understudy In collClients
-                            If understudy.SocketID = lngSubID Then
-                                understudy.SendData(strData)
+                        For Each Client In collClients
+                            If Client.SocketID = lngSubID Then
+                                Client.SendData(strData)
                                 Exit For
                             End If
                         Next
                     Else
-                        For Each understudy In collClients
-                            understudy.SendData(strData)
+                        For Each Client In collClients
+                            Client.SendData(strData)
                         Next
                     End If
                 End SyncLock
@@ -327,12 +327,12 @@ Class clsTCPServer
         '   DEPENDS ON:           none
         '=========================================================================
 
-        Dim understudy As clsTCPConnector
+        Dim Client As clsTCPConnector
         Dim strAddress As String = "0.0.0.0:0"
 
-        For Each understudy In collClients
-            If understudy.SocketID = lngID Then
-                strAddress = understudy.GetRemoteAddress()
+        For Each Client In collClients
+            If Client.SocketID = lngID Then
+                strAddress = Client.GetRemoteAddress()
                 Exit For
             End If
         Next
