@@ -78,7 +78,7 @@ Module DataMod
                 coll As ArrayList, intCount As Integer, _
                 lngUBound As Long, strLine As String, _
                 MyClientState As clsClientState, _
-                PlayAudioFileResult As String = Nothing, _
+                AudioFilePath As String = Nothing, _
                 TextToSpeech As String
 
             strLine = SubScripData.ToString
@@ -119,19 +119,19 @@ Module DataMod
                         Case "PLAYAUDIO"
                             If CheckAuthentication(lngSubID) Then
                                 If myStr.Length > 9 Then
-                                    PlayAudioFileResult = myStr.Substring(10)
-                                    If My.Computer.FileSystem.FileExists(PlayAudioFileResult) Then
+                                    AudioFilePath = myStr.Substring(10)
+                                    If My.Computer.FileSystem.FileExists(AudioFilePath) Then
                                         Try
-                                            My.Computer.Audio.Play(PlayAudioFileResult)
-                                            SubScripPort.SendData("Playing " & PlayAudioFileResult & vbCrLf, -1)
+                                            My.Computer.Audio.Play(AudioFilePath)
+                                            SubScripPort.SendData("Playing " & AudioFilePath & vbCrLf, -1)
                                         Catch mErr As Exception
-                                            SubScripPort.SendData("Error Playing " & PlayAudioFileResult & vbCrLf, -1)
+                                            SubScripPort.SendData("Error Playing " & AudioFilePath & vbCrLf, -1)
                                         End Try
                                     End If
 
                                 End If
                             Else
-                                SubScripPort.SendData("Error Please Login " & PlayAudioFileResult & vbCrLf, -1)
+                                SubScripPort.SendData("Error Please Login " & AudioFilePath & vbCrLf, -1)
                             End If
                             Exit Select
                         Case "TEXTTOSPEECH"
@@ -142,7 +142,7 @@ Module DataMod
                                     SubScripPort.SendData("Speaking " & TextToSpeech & vbCrLf, -1)
                                 End If
                             Else
-                                SubScripPort.SendData("Error Please Login " & PlayAudioFileResult & vbCrLf, -1)
+                                SubScripPort.SendData("Error Please Login " & AudioFilePath & vbCrLf, -1)
                             End If
                             Exit Select
                         Case Else
@@ -234,12 +234,12 @@ Module DataMod
     End Sub
 
     Private Function ParseLine(ByVal strLine As String) As ArrayList
-        Const CStrDestination As String = " "
+        Const CStrSeparator As String = " "
 
         Dim Coll As New ArrayList
         Try
             'The "source" string will be split on single space
-            Dim strOrig() As String = strLine.Split(CStrDestination)
+            Dim strOrig() As String = strLine.Split(CStrSeparator)
             Dim strPart As String = Nothing
             Dim intCount As Integer = 0
             Dim intCurPos As Integer
@@ -254,7 +254,7 @@ Module DataMod
                 Loop
                 If intCount Mod 2 = 0 Then
                     If Len(strPart) > 0 Then
-                        Coll.Add(strPart & CStrDestination & strOrig(intItem))
+                        Coll.Add(strPart & CStrSeparator & strOrig(intItem))
                     Else
                         Coll.Add(strOrig(intItem))
                     End If
@@ -262,7 +262,7 @@ Module DataMod
                     intCount = 0
                 Else
                     If Len(strPart) > 0 Then
-                        strPart = strPart & CStrDestination & strOrig(intItem)
+                        strPart = strPart & CStrSeparator & strOrig(intItem)
                     Else
                         strPart = strOrig(intItem)
                     End If
