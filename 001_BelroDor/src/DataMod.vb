@@ -114,15 +114,12 @@ Module DataMod
     Friend Sub GetMasterSettings()
         Try
             'Get Master Settings from File
-            Dim MasterSettingsStorageMaster As clsMasterSettings
             Dim serialMasterSettings As XmlSerializer
             'Read Master Settings from File
             serialMasterSettings = New XmlSerializer(GetType(clsMasterSettings))
             Using fsMasterSettings As New FileStream(strApplicationPath & "SAPRMasterSettings.xml", FileMode.Open)
-                MasterSettingsStorageMaster = serialMasterSettings.Deserialize(fsMasterSettings)
+                MasterSettings = serialMasterSettings.Deserialize(fsMasterSettings)
             End Using
-
-            MasterSettings = MasterSettingsStorageMaster
         Catch ex As InvalidOperationException
             Throw New Exception("Error Getting Master Settings - " & Err.Description)
         End Try
